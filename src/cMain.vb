@@ -127,8 +127,6 @@ Public Class cMain
                                             End If
                                         End If
                                     Next
-
-                                    ACAtt.Position = New Point3d(0, 0, 0)
                                 Next
 
                                 ' The replaced block is erased only after all its attribute values
