@@ -19,7 +19,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Enum SamplerStatus
         OK
         NoChange
-        Cancel
     End Enum
 
     Public Class PromptOptions

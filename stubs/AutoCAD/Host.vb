@@ -61,7 +61,6 @@ Namespace Autodesk.AutoCAD.Runtime
 
     <Flags>
     Public Enum CommandFlags
-        Modal = 0
         UsePickSet = 2
         Redraw = 4
     End Enum
@@ -71,11 +70,9 @@ Namespace Autodesk.AutoCAD.Runtime
         Inherits Attribute
 
         Public ReadOnly Property GlobalName As String
-        Public ReadOnly Property Flags As CommandFlags
 
         Public Sub New(globalName As String, flags As CommandFlags)
             Me.GlobalName = globalName
-            Me.Flags = flags
         End Sub
     End Class
 
@@ -154,7 +151,6 @@ End Namespace
 Namespace Autodesk.AutoCAD.Interop.Common
 
     Public Enum AcRegenType
-        acActiveViewport
         acAllViewports
     End Enum
 
