@@ -35,10 +35,14 @@ Public Class NumberingTests
     End Sub
 
     <Fact>
-    Public Sub EmptyFirstNumberEndsTheCommand()
+    Public Sub EnterAtTheFirstNumberKeepsTheRunningNumberAndEscEnds()
         Open("detectors.xml")
-        Run(AddressOf Plugin().MldNum, "", "B1")
-        Assert.Equal("5/01", Text("B1"))
+        Dim main = Plugin()
+        Run(AddressOf main.MldNum, "BMZ 12/3", "B1", "")
+        Run(AddressOf main.MldNum, "", "B21", "")
+        Assert.Equal("BMZ 12/04", Text("B2"))
+        Run(AddressOf main.MldNum, "*Cancel*", "B31", "")
+        Assert.Equal("", Text("B3"))
     End Sub
 
     <Fact>

@@ -185,8 +185,8 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     ''' <summary>
     ''' A typed line answers a prompt: a keyword of the prompt (any case) gives Keyword, an empty line
-    ''' is Enter (None), "*Cancel*" or the end of input is Esc (Cancel). Entities are picked by their
-    ''' handle, points typed as "x,y" or "x,y,z".
+    ''' is Enter (None; at a text prompt an empty text, OK), "*Cancel*" or the end of input is Esc
+    ''' (Cancel). Entities are picked by their handle, points typed as "x,y" or "x,y,z".
     ''' </summary>
     Public Class Editor
         Private ReadOnly document As Document
@@ -215,7 +215,9 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         Public Function GetString(options As PromptStringOptions) As PromptResult
             Dim text As String = Nothing
-            Return New PromptResult(Ask(options, text), text)
+            Dim status = Ask(options, text)
+            ' A text prompt has no Enter of its own: an empty line is an empty text.
+            Return New PromptResult(If(status = PromptStatus.None, PromptStatus.OK, status), text)
         End Function
 
         Public Function GetPoint(message As String) As PromptPointResult
