@@ -294,7 +294,7 @@ Public Class cMain
                         ' exists in the layout. Otherwise VP stays Nothing and this config block
                         ' writes nothing.
                         If Vportres.Value.Count = 1 Then
-                            VP = ta.GetObject(ObjInVPset.ObjectId, OpenMode.ForRead)
+                            VP = ta.GetObject(ObjInVPset.ObjectId, OpenMode.ForWrite)
                         Else
                         End If
                     Next
@@ -427,12 +427,14 @@ Public Class cMain
 
         VPort.UcsPerViewport = False
 
-        ' Paper space is zoomed first. VIEWCTR is read only after switching into model space, so
-        ' it holds the centre of the active viewport's view and not of the sheet.
+        ' Paper space is zoomed first. VIEWCTR is read only after switching into model space and
+        ' making VPort the active viewport, so it holds the centre of VPort's view and not of the
+        ' sheet.
         acDoc.MSpace = False
         acDoc.Application.ZoomExtents()
         Doc.Editor.SwitchToModelSpace()
         acDoc.MSpace = True
+        acDoc.ActivePViewport = VPort.AcadObject
         acDoc.Regen(Autodesk.AutoCAD.Interop.Common.AcRegenType.acAllViewports)
 
         Dim viewctrVal As Object = acDoc.GetVariable("VIEWCTR")

@@ -94,19 +94,20 @@ Module mLinienUebersichten
                             For ic = 0 To ss.Count - 1
 
                                 Dim VPId As ObjectId = ss(ic).ObjectId
-                                Dim Vp As Viewport = TryCast(ta.GetObject(VPId, OpenMode.ForRead, False, True), Viewport)
+                                Dim Vp As Viewport = TryCast(ta.GetObject(VPId, OpenMode.ForWrite, False, True), Viewport)
                                 If Vp IsNot Nothing AndAlso Vp.Layer.ToLower = tcfg.AFLayer.ToLower Then
                                     Dim pVP As Autodesk.AutoCAD.Interop.Common.IAcadPViewport = Vp.AcadObject
                                     Vp.UcsPerViewport = False
 
-                                    ' The zoom in paper space, the switch into model space and the
-                                    ' regen come before VIEWCTR is read, so it is taken from an
-                                    ' active model-space viewport.
+                                    ' The zoom in paper space, the switch into model space, making
+                                    ' this viewport the active one and the regen come before VIEWCTR
+                                    ' is read, so it is taken from this viewport.
                                     doc2.MSpace = False
                                     doc2.Application.ZoomExtents()
                                     doc.Editor.SwitchToModelSpace()
 
                                     doc2.MSpace = True
+                                    doc2.ActivePViewport = pVP
                                     doc2.Regen(Autodesk.AutoCAD.Interop.Common.AcRegenType.acAllViewports)
                                     ' VIEWCTR is in UCS coordinates. The transform brings the
                                     ' centre into world coordinates, where the block positions are

@@ -27,6 +27,13 @@ Public Class LegendTests
     End Sub
 
     <Fact>
+    Public Sub EachViewportIsMeasuredByItsOwnView()
+        Open("legend.xml", "<Viewport Layer='AF'", "<Viewport Width='10' Height='10' ViewHeight='10' ViewCenter='1000,1000'/><Viewport Layer='AF'")
+        Run(AddressOf Plugin().GenUebersicht)
+        Assert.Equal("1@200,0,0@BRSS_LINE_0001 2@202.5,0,0@BRSS_LINE_0002 4@200,5,0@BRSS_LINE_0004", Legend())
+    End Sub
+
+    <Fact>
     Public Sub SingleBuildsTheCurrentLayoutOnly()
         Open("legend.xml")
         Dim main = Plugin()

@@ -33,6 +33,13 @@ Public Class PlanNumberTests
     End Sub
 
     <Fact>
+    Public Sub AnotherViewportOnTheSheetLeavesTheViewAsItIs()
+        Open("plan.xml", "<Viewport Layer='AF' Width='200'", "<Viewport Width='10' Height='10' ViewHeight='10' ViewCenter='1000,1000'/><Viewport Layer='AF' Width='200'")
+        Run(AddressOf Plugin(False).BlockPlanNum)
+        Assert.Equal("3", Text("A1"))
+    End Sub
+
+    <Fact>
     Public Sub BlockShownOnTwoSheetsCollectsBothNumbers()
         Open("plan.xml", "Konfig_2", "Konfig_Block")
         Run(AddressOf Plugin(False).BlockPlanNum)

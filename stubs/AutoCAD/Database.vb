@@ -160,6 +160,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim type = System.Type.GetType(GetType(DBObject).Namespace & "." & el.Name.LocalName, True)
             Dim obj = CType(Activator.CreateInstance(type, True), DBObject)
             obj.Db = Me
+            obj.WriteEnabled = True
             For Each attribute In el.Attributes()
                 If attribute.Name = "Handle" Then
                     obj.HandleValue = Convert.ToInt64(attribute.Value, 16)
@@ -168,6 +169,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     p.SetValue(obj, FromText(p.PropertyType, attribute.Value))
                 End If
             Next
+            obj.WriteEnabled = False
             Return obj
         End Function
 

@@ -307,7 +307,18 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>The model-space point at the centre of the view.</summary>
         Public Property ViewCenter As Point2d
         Public Property TwistAngle As Double
+        Private _ucsPerViewport As Boolean
+
+        ''' <summary>As in AutoCAD, setting it needs the viewport open for write (eNotOpenForWrite).</summary>
         Public Property UcsPerViewport As Boolean
+            Get
+                Return _ucsPerViewport
+            End Get
+            Set(value As Boolean)
+                If Not WriteEnabled Then Throw New InvalidOperationException("eNotOpenForWrite")
+                _ucsPerViewport = value
+            End Set
+        End Property
 
         ''' <summary>The names of the layers frozen in this viewport, as the drawing file lists them.</summary>
         Friend Property FrozenLayers As String

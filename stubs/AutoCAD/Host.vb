@@ -116,6 +116,8 @@ Namespace Autodesk.AutoCAD.Interop
             Me.document = document
         End Sub
 
+        Private activeViewport As Viewport
+
         Public Property MSpace As Boolean
         Public ReadOnly Property Application As New AcadApplication
 
@@ -126,16 +128,24 @@ Namespace Autodesk.AutoCAD.Interop
             End Set
         End Property
 
+        ''' <summary>Makes that viewport (a Viewport's AcadObject) the active one of its layout.</summary>
+        Public WriteOnly Property ActivePViewport As Common.IAcadPViewport
+            Set(value As Common.IAcadPViewport)
+                activeViewport = CType(value, Viewport)
+            End Set
+        End Property
+
         ''' <summary>There is no screen: nothing to regenerate.</summary>
         Public Sub Regen(which As Common.AcRegenType)
         End Sub
 
-        ''' <summary>VIEWCTR: the ViewCenter (x, y, 0) of the current layout's first viewport.</summary>
+        ''' <summary>VIEWCTR: the ViewCenter (x, y, 0) of the current layout's active viewport, else of its first.</summary>
         Public Function GetVariable(name As String) As Object
             If Not String.Equals(name, "VIEWCTR", StringComparison.OrdinalIgnoreCase) Then Return Nothing
             Dim db = document.Database
             Dim space = CType(db.LayoutByName(db.CurrentLayout).BlockTableRecordId.Obj, BlockTableRecord)
-            Dim vp = space.Select(Function(id) id.Obj).OfType(Of Viewport)().First()
+            Dim vp = If(activeViewport IsNot Nothing AndAlso activeViewport.BlockId = space.ObjectId, activeViewport,
+                space.Select(Function(id) id.Obj).OfType(Of Viewport)().First())
             Return New Double() {vp.ViewCenter.X, vp.ViewCenter.Y, 0}
         End Function
     End Class
