@@ -382,7 +382,7 @@ Module mLinienUebersichten
                     Case "BLOCKNAME"
                         Me.Blockname = tAtt.TextString
                     Case "BLOCKSKALIERUNG"
-                        Me.Blockscale = tAtt.TextString
+                        Me.Blockscale = tAtt.TextString.Replace(".", ",")
                     Case "AFLAYER"
                         Me.AFLayer = tAtt.TextString
                     Case "ZIELATTRIBUT"
@@ -439,10 +439,10 @@ Module mLinienUebersichten
                 Dim bltr As BlockTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getBlockDef(ttrAct, tBlk, OpenMode.ForRead, True)
                 If bltr.IsFromExternalReference Then
                     Dim tfilename As String = bltr.PathName
-                    ' A stored path that does not exist is treated as relative: every ".\" is
-                    ' removed and the rest is combined with the host drawing's folder.
+                    ' A stored path that does not exist is treated as relative and combined with
+                    ' the host drawing's folder, so ".\" and "..\" resolve from there.
                     If Not File.Exists(tfilename) Then
-                        tfilename = IO.Path.Combine(Path.GetDirectoryName(acaddoc.Name) & "\", tfilename.Replace(".\", ""))
+                        tfilename = IO.Path.Combine(Path.GetDirectoryName(acaddoc.Name) & "\", tfilename)
                     End If
                     Dim tXrefBlks As List(Of MldBlock) = LoadFromFile(tfilename, tBlk.BlockTransform)
                     If tXrefBlks IsNot Nothing Then retVal.AddRange(tXrefBlks)

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Xunit
 
@@ -24,11 +25,24 @@ Public Class LegendTests
         ' 3/1 lies outside the viewport; 4/2 comes from the external reference.
         Assert.Equal("1@200,0,0@BRSS_LINE_0001 2@202.5,0,0@BRSS_LINE_0002 4@200,5,0@BRSS_LINE_0004", Legend())
         Assert.Equal("40", Layer("BRSS_LINE_0004").@Color)
+        ' BLOCKSKALIERUNG 1.5, written with a dot.
+        Assert.Equal("1.5,1.5,1.5", Saved()...<BlockReference>.First(Function(b) b.@Name = "LegBlk").@ScaleFactors)
     End Sub
 
     <Fact>
     Public Sub EachViewportIsMeasuredByItsOwnView()
         Open("legend.xml", "<Viewport Layer='AF'", "<Viewport Width='10' Height='10' ViewHeight='10' ViewCenter='1000,1000'/><Viewport Layer='AF'")
+        Run(AddressOf Plugin().GenUebersicht)
+        Assert.Equal("1@200,0,0@BRSS_LINE_0001 2@202.5,0,0@BRSS_LINE_0002 4@200,5,0@BRSS_LINE_0004", Legend())
+    End Sub
+
+    <Fact>
+    Public Sub ExternalReferenceOneFolderUpIsFound()
+        Dim folder = Open("legend.xml", "PathName='.\xref.xml'", "PathName='..\xref.xml'")
+        Dim plans = Path.Combine(folder, "plans")
+        Directory.CreateDirectory(plans)
+        File.Move(Path.Combine(folder, "legend.xml"), Path.Combine(plans, "legend.xml"))
+        Application.DocumentManager.Open(Path.Combine(plans, "legend.xml"))
         Run(AddressOf Plugin().GenUebersicht)
         Assert.Equal("1@200,0,0@BRSS_LINE_0001 2@202.5,0,0@BRSS_LINE_0002 4@200,5,0@BRSS_LINE_0004", Legend())
     End Sub
