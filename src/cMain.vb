@@ -139,6 +139,7 @@ Public Class cMain
                             bErg = False
                         End If
                         ta.Commit()
+                        ta.Dispose()
                         doc.Editor.UpdateScreen()
                     End While
                 End If
@@ -174,6 +175,7 @@ Public Class cMain
                         Dim ent As Entity = ta.GetObject(selRes.ObjectId, OpenMode.ForWrite, False, True)
                         Me.FreezeElement(ent, doc, ta)
                         ta.Commit()
+                        ta.Dispose()
                         doc.Editor.UpdateScreen()
                     Else
                         bErg = False
@@ -352,7 +354,7 @@ Public Class cMain
             ta.Commit()
 
         Catch ex As Exception
-
+            MsgBox("Es ist ein Fehler beim Schreiben der Plannummern aufgetreten." & vbCrLf & vbCrLf & vbCrLf & ex.Message)
         Finally ' alles am ende mach mal
             If ta IsNot Nothing Then
                 ta.Dispose()
@@ -408,7 +410,7 @@ Public Class cMain
             ta.Commit()
 
         Catch ex As Exception
-
+            MsgBox("Es ist ein Fehler beim Löschen der Plannummern aufgetreten." & vbCrLf & vbCrLf & vbCrLf & ex.Message)
         Finally ' alles am ende mach mal
             If ta IsNot Nothing Then
                 ta.Dispose()
@@ -550,9 +552,9 @@ Public Class cMain
 
                 For Each cfgline As String In CfgAllLines
                     ' Only the first "=" separates key from value; any further "=" cuts the value.
-                    ' A recognised key without "=" throws at sep(1), the catch ends reading, and
-                    ' all later lines are ignored.
+                    ' A line without "=" sets nothing, except DARKCOLOR, which needs no value.
                     Dim sep() As String = cfgline.Split("=")
+                    If sep.Length < 2 AndAlso sep(0).ToUpper <> "DARKCOLOR" Then Continue For
                     Select Case sep(0).ToUpper
                         Case "MLDLayerPraefix".ToUpper
                             My.Settings.MLDLayerPraefix = sep(1)
@@ -783,6 +785,7 @@ Public Class cMain
                         End If
 
                         ta.Commit()
+                        ta.Dispose()
                     Else
                         ' Any other status ends the loop, including Enter (AllowNone) and Esc.
                         bErg = False
@@ -847,6 +850,7 @@ Public Class cMain
                 End If
 
                 ta.Commit()
+                ta.Dispose()
             End If
         Catch ex As Exception
             ' A failure only disposes the transaction. The mark is then silently not written.
@@ -892,6 +896,7 @@ Public Class cMain
                         m_Att2Drag = Nothing
                         If resultStatus = PromptStatus.OK Then
                             ta.Commit()
+                            ta.Dispose()
                         Else
                             ' Sampler transforms the attribute in place inside this transaction.
                             ' Disposing the transaction without a commit aborts it, so Esc puts

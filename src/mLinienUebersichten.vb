@@ -191,9 +191,9 @@ Module mLinienUebersichten
                                 pElr.MoveNext()
                             Next
 
-                            ' ArrayList.Sort compares strings, not numbers: "2", "9", "10" come
-                            ' out as "10", "2", "9".
-                            tArr.Sort()
+                            ' The line numbers are sorted by their leading number, so "2", "9",
+                            ' "10" keep that order.
+                            tArr = New ArrayList(tArr.ToArray.OrderBy(Function(l) Val(l)).ThenBy(Function(l) l.ToString).ToArray)
 
                             Dim tBrk As BlockTableRecord = ta.GetObject(lay.BlockTableRecordId, OpenMode.ForWrite, False, True)
 
@@ -242,6 +242,7 @@ Module mLinienUebersichten
             ' Nothing is committed unless every layout finishes. On an exception the transaction
             ' is disposed, and all erasures and insertions are rolled back.
             ta.Commit()
+            ta.Dispose()
         Catch ex As Exception
             If ta IsNot Nothing Then ta.Dispose()
             MsgBox("Fehler beim erstellen der Übersichten" & ex.Message)
@@ -471,10 +472,10 @@ Module mLinienUebersichten
         Dim ta As Transaction = Nothing
         Try
             tDbs = New Database(False, True)
+            XRefDBs.Add(tDbs)
             tDbs.ReadDwgFile(filename, IO.FileShare.ReadWrite, False, "")
             ta = tDbs.TransactionManager.StartTransaction
             XRefTas.Add(ta)
-            XRefDBs.Add(tDbs)
 
 
             Dim MSpace As BlockTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(ta, tDbs, OpenMode.ForRead)
