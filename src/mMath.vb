@@ -3,8 +3,8 @@ Imports Autodesk.AutoCAD.Geometry
 Module mMath
 
     Private Const PI2 As Double = 2 * Math.PI
-    Private Const PI2Neg As Double = -6.283185307179586
-    Private Const PINeg As Double = -3.141592653589793
+    Private Const PI2Neg As Double = -PI2
+    Private Const PINeg As Double = -Math.PI
 
     ''' <summary>
     ''' Rotates Varpoint counter-clockwise by Angle (radians) about FixPoint in the XY plane, and Z
