@@ -200,7 +200,6 @@ Public Class cMain
         ' entities on the original layer stay visible.
         Dim newLay As String = ent.Layer & "_FROZEN"
 
-        Dim layRec As LayerTableRecord = ta.GetObject(ent.LayerId, OpenMode.ForRead)
         'create layer copy
         Dim newLayId As ObjectId = TORTERIOAcTools.createLayerCopy(ta, doc.Database, newLay, ent.LayerId, False)
         Dim newLayRec As LayerTableRecord = ta.GetObject(newLayId, OpenMode.ForWrite, False, True)
@@ -215,7 +214,6 @@ Public Class cMain
     Public Sub BlockPlanNum()
 
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
-        Dim db As Database = doc.Database
         Dim dLock As DocumentLock = Nothing
         Dim ta As Transaction = Nothing
 
@@ -241,8 +239,7 @@ Public Class cMain
                     ' Blocks on globally frozen layers are never numbered. FreezeElement moves
                     ' elements onto such layers.
                     If lay1.IsFrozen = False Then
-                        Dim NewMelderBlock As New BrandmelderKlassen.MelderBlock(GefMldBlk)
-                        MelderBlks.Add(NewMelderBlock)
+                        MelderBlks.Add(New BrandmelderKlassen.MelderBlock(GefMldBlk))
                     End If
                 Next
 
@@ -439,9 +436,7 @@ Public Class cMain
         acDoc.ActivePViewport = VPort.AcadObject
         acDoc.Regen(Autodesk.AutoCAD.Interop.Common.AcRegenType.acAllViewports)
 
-        Dim viewctrVal As Object = acDoc.GetVariable("VIEWCTR")
-
-        Dim viewctr() As Double = CType(viewctrVal, Double())
+        Dim viewctr() As Double = acDoc.GetVariable("VIEWCTR")
 
         Dim VP_Mitte As New Point3d(viewctr(0), viewctr(1), viewctr(2))
 
@@ -582,8 +577,7 @@ Public Class cMain
 
     <CommandMethod("KeywordTest", CommandFlags.UsePickSet Or CommandFlags.Redraw)>
     Public Sub KeywordTest()
-        Dim doc As Document = Nothing
-        doc = Application.DocumentManager.MdiActiveDocument
+        Dim doc As Document = Application.DocumentManager.MdiActiveDocument
         Try
             Dim intOpt As New PromptNestedEntityOptions("Block wählen")
             intOpt.Keywords.Add("+")
@@ -598,8 +592,7 @@ Public Class cMain
             Dim res As PromptNestedEntityResult = doc.Editor.GetNestedEntity(intOpt)
 
             If res.Status = PromptStatus.Keyword Then
-                Dim resStr As String = res.StringResult
-                Debug.Print(resStr)
+                Debug.Print(res.StringResult)
             End If
         Catch ex As Exception
             Debug.Print("")
@@ -637,7 +630,7 @@ Public Class cMain
                                 ' group 12, group length 2 and suffix 3.
                                 Num_Praef = gruppenum.Substring(0, gruppenum.LastIndexOf(" ") + 1)
                                 Num_Gruppe = Val(gruppenum.Substring(gruppenum.LastIndexOf(" ")))
-                                Num_Gruppe_Len = gruppenum.Substring(gruppenum.LastIndexOf(" ")).Trim.ToString.Length
+                                Num_Gruppe_Len = gruppenum.Substring(gruppenum.LastIndexOf(" ")).Trim.Length
                             End If
                             Num_Suff = Val(res.StringResult.Split("/"c)(1))
                         Else
@@ -648,7 +641,7 @@ Public Class cMain
                                 ' implicit conversion. A non-numeric part throws and ends the
                                 ' command.
                                 Num_Gruppe = gruppenum.Substring(gruppenum.LastIndexOf(" "))
-                                Num_Gruppe_Len = gruppenum.Substring(gruppenum.LastIndexOf(" ")).Trim.ToString.Length
+                                Num_Gruppe_Len = gruppenum.Substring(gruppenum.LastIndexOf(" ")).Trim.Length
                             Else
                                 ' Input without a space or slash, e.g. "12", sets only the group.
                                 ' The prefix and group length stay as they were.
@@ -661,7 +654,6 @@ Public Class cMain
                     bErg = False
                 End If
                 'Second Step... the loop for selecting amd storing the old value in the attribute.. increment ... etc....
-                Dim resstr As String = ""
                 While bErg
                     Dim selOpt As New PromptNestedEntityOptions("Block wählen(" & Num_Praef & Num_Gruppe & "/" & Num_Suff.ToString("00"))
                     selOpt.Keywords.Add("+")
@@ -674,7 +666,6 @@ Public Class cMain
                     selOpt.AppendKeywordsToMessage = True
                     Dim selRes As PromptNestedEntityResult = doc.Editor.GetNestedEntity(selOpt)
                     If selRes.Status = PromptStatus.Keyword Then
-                        resstr = ""
                         Debug.Print("")
                         Select Case selRes.StringResult
                             Case "+"
@@ -711,7 +702,7 @@ Public Class cMain
                                         If gruppenum.Contains(" ") Then
                                             Num_Praef = gruppenum.Substring(0, gruppenum.LastIndexOf(" ") + 1)
                                             Num_Gruppe = Val(gruppenum.Substring(gruppenum.LastIndexOf(" ")))
-                                            Num_Gruppe_Len = gruppenum.Substring(gruppenum.LastIndexOf(" ")).Trim.ToString.Length
+                                            Num_Gruppe_Len = gruppenum.Substring(gruppenum.LastIndexOf(" ")).Trim.Length
                                         End If
                                         Num_Suff = Val(res.StringResult.Split("/"c)(1))
                                     Else
@@ -719,7 +710,7 @@ Public Class cMain
                                         If gruppenum.Contains(" ") Then
                                             Num_Praef = gruppenum.Substring(0, gruppenum.LastIndexOf(" ") + 1)
                                             Num_Gruppe = gruppenum.Substring(gruppenum.LastIndexOf(" "))
-                                            Num_Gruppe_Len = gruppenum.Substring(gruppenum.LastIndexOf(" ")).Trim.ToString.Length
+                                            Num_Gruppe_Len = gruppenum.Substring(gruppenum.LastIndexOf(" ")).Trim.Length
                                         End If
                                         Num_Suff = 1
                                     End If
@@ -1008,7 +999,6 @@ Public Class cMain
                     ' Like makes this a prefix match. "*", "?", "#" or "[" inside the prefix act
                     ' as wildcards.
                     If layrec.Name.ToLower Like My.Settings.MLDLayerPraefix.ToLower & "*" Then
-                        layrec.Color = layrec.Color
                         Dim arbColor As System.Drawing.Color = Drawing.Color.FromArgb(layrec.Color.ColorValue.R, layrec.Color.ColorValue.G, layrec.Color.ColorValue.B)
 
                         ' Index 7 stays an index colour. Every other index is replaced by a true
@@ -1060,7 +1050,6 @@ Public Class cMain
                     Dim layrec As LayerTableRecord = ta.GetObject(laid, OpenMode.ForWrite, False, True)
                     If layrec.Name.ToLower Like My.Settings.MLDLayerPraefix.ToLower & "*" Then
                         If layrec.Name.Contains("-") Then
-                            Dim layersufix As String = layrec.Name.Split("-")(1)
                             ' The counter steps before it is assigned, so with a start of 11 the
                             ' first layer gets 21. The order follows the layer table, and
                             ' wrap-around is at 250.
@@ -1104,7 +1093,6 @@ Public Class cMain
             Dim doc As Document = Nothing
             Try
 
-                Dim bErg As Boolean = True
                 doc = Application.DocumentManager.MdiActiveDocument
                 ta = doc.TransactionManager.StartTransaction
 
@@ -1192,7 +1180,6 @@ Public Class cMain
         Try
 
             If doc IsNot Nothing And ta IsNot Nothing Then
-                Dim initPtScope As Object = Nothing
                 Autodesk.AutoCAD.Internal.Utils.SetFocusToDwgView()
                 Dim getPointResult As PromptPointResult = doc.Editor.GetPoint(message)
                 Autodesk.AutoCAD.Internal.Utils.PostCommandPrompt()
@@ -1234,7 +1221,6 @@ Public Class cMain
         Try
 
             If doc IsNot Nothing And ta IsNot Nothing Then
-                Dim initPtScope As Object = Nothing
                 Autodesk.AutoCAD.Internal.Utils.SetFocusToDwgView()
                 Dim singleElementSelectionResult As PromptEntityResult = doc.Editor.GetEntity(message)
                 Autodesk.AutoCAD.Internal.Utils.PostCommandPrompt()
@@ -1258,7 +1244,6 @@ Public Class cMain
         Try
 
             If doc IsNot Nothing And ta IsNot Nothing Then
-                Dim initPtScope As Object = Nothing
                 Autodesk.AutoCAD.Internal.Utils.SetFocusToDwgView()
                 Dim singleElementSelectionResult As PromptNestedEntityResult = doc.Editor.GetNestedEntity(message)
                 Autodesk.AutoCAD.Internal.Utils.PostCommandPrompt()

@@ -23,9 +23,6 @@ Module mLinienUebersichten
 
             ta = doc.Database.TransactionManager.StartTransaction
 
-            Dim coll As New Microsoft.VisualBasic.Collection
-            Dim layoutman As LayoutManager = LayoutManager.Current
-
             '01 - Do deletion of Existing Blocks on Layouts
             Dim layDic As DBDictionary = ta.GetObject(doc.Database.LayoutDictionaryId, OpenMode.ForRead, False, False)
             For Each de As DictionaryEntry In layDic
@@ -151,7 +148,6 @@ Module mLinienUebersichten
                                             If tmldBlk.Layername.ToLower Like tcfg.SearchLayer.ToLower Then
                                                 If IsInVP(tmldBlk.Position, tVecs) Then
                                                     Dim tNewLine As String = GetLineNumber(tmldBlk.OpenTransaction, tmldBlk.Block.AttributeCollection, tcfg)
-                                                    tNewLine = tNewLine.ToString
                                                     ' OrderedDictionary returns Nothing for a missing
                                                     ' key, so each line number is added once. The first
                                                     ' matching block fixes its layer name and colour.
@@ -228,7 +224,7 @@ Module mLinienUebersichten
                                     Dim tatr As AttributeReference = ta.GetObject(attId, OpenMode.ForWrite, False, True)
 
                                     If tatr.Tag.ToLower = tcfg.DestAtt.ToLower Then
-                                        tatr.TextString = tNewLine & ""
+                                        tatr.TextString = tNewLine
                                     End If
                                 Next
 
@@ -417,7 +413,7 @@ Module mLinienUebersichten
 
                         ' ATTFILTER is used only in the form "TAG;VALUE". Text without ";" leaves
                         ' the filter off, and anything after a second ";" is ignored.
-                        If tAtt.TextString.ToString.Contains(";") Then
+                        If tAtt.TextString.Contains(";") Then
                             Me.Attfilter = tAtt.TextString
                             Me.attFilterAtt = Me.Attfilter.Split(";")(0)
                             Me.AttfilterVal = Me.Attfilter.Split(";")(1)
@@ -449,8 +445,7 @@ Module mLinienUebersichten
                     If tXrefBlks IsNot Nothing Then retVal.AddRange(tXrefBlks)
 
                 Else
-                    Dim t As New MldBlock(ttrAct, tBlk)
-                    retVal.Add(t)
+                    retVal.Add(New MldBlock(ttrAct, tBlk))
                 End If
             Next
 
@@ -484,8 +479,7 @@ Module mLinienUebersichten
                     Dim tEnt As Entity = CType(ta.GetObject(spaceId, OpenMode.ForRead), Entity)
                     If TypeOf (tEnt) Is BlockReference Then
                         Dim tBlk As BlockReference = tEnt
-                        Dim mldBlk As New MldBlock(ta, tBlk, XRefmat)
-                        retval.Add(mldBlk)
+                        retval.Add(New MldBlock(ta, tBlk, XRefmat))
                     End If
                 End If
             Next
@@ -556,8 +550,7 @@ Module mLinienUebersichten
                     Dim tEnt As Entity = CType(ta.GetObject(obId, OpenMode.ForRead), Entity)
                     If TypeOf (tEnt) Is BlockReference Then
                         Dim tBlk As BlockReference = tEnt
-                        Dim tCfg As New LineUebCfg(ta, tBlk)
-                        tlist.Add(tCfg)
+                        tlist.Add(New LineUebCfg(ta, tBlk))
                     End If
                 Next
 
