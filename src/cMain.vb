@@ -84,16 +84,14 @@ Public Class cMain
                             Dim nBlk As Entity = ta.GetObject(NewBlkRef.ObjectId, OpenMode.ForWrite, False, True)
                             Dim dBlk As Entity = ta.GetObject(DelBlkRef.ObjectId, OpenMode.ForWrite, False, True)
                             If TypeOf nBlk Is BlockReference AndAlso TypeOf dBlk Is BlockReference Then
-                                ' OldBlkRef holds the first pick, which is the template. NwBlkRef
-                                ' holds the block being replaced.
-                                Dim OldBlkRef As BlockReference = CType(nBlk, BlockReference)
-                                Dim NwBlkRef As BlockReference = CType(dBlk, BlockReference)
+                                Dim TemplateBlkRef As BlockReference = CType(nBlk, BlockReference)
+                                Dim ReplacedBlkRef As BlockReference = CType(dBlk, BlockReference)
 
                                 ' The template block's name is inserted into model space with the
                                 ' replaced block's position, layer, scale and rotation.
-                                Dim BlkId As ObjectId = TORTERIOAcTools.BlockRefInsert(ta, TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForWrite), OldBlkRef.Name, NwBlkRef.Position, NwBlkRef.LayerId, NwBlkRef.ScaleFactors, NwBlkRef.Rotation, True, TORTERIOMessaging.MsgTypes.All)
+                                Dim BlkId As ObjectId = TORTERIOAcTools.BlockRefInsert(ta, TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForWrite), TemplateBlkRef.Name, ReplacedBlkRef.Position, ReplacedBlkRef.LayerId, ReplacedBlkRef.ScaleFactors, ReplacedBlkRef.Rotation, True, TORTERIOMessaging.MsgTypes.All)
 
-                                NwBlkRef = ta.GetObject(NwBlkRef.Id, OpenMode.ForWrite, False, True)
+                                ReplacedBlkRef = ta.GetObject(ReplacedBlkRef.Id, OpenMode.ForWrite, False, True)
 
                                 Dim ActuellenBlkRef As BlockReference = ta.GetObject(BlkId, OpenMode.ForWrite, False, True)
 
@@ -104,26 +102,26 @@ Public Class cMain
                                     ' defaults.
                                     ACAtt.TextString = ""
 
-                                    For Each AofN As ObjectId In NwBlkRef.AttributeCollection
-                                        Dim NCAtt As AttributeReference = ta.GetObject(AofN, OpenMode.ForWrite, False, True)
+                                    For Each AofR As ObjectId In ReplacedBlkRef.AttributeCollection
+                                        Dim RCAtt As AttributeReference = ta.GetObject(AofR, OpenMode.ForWrite, False, True)
                                         ' Tags are matched by equality. If the replaced block has
                                         ' duplicate tags, the last match wins.
-                                        If ACAtt.Tag = NCAtt.Tag Then
-                                            ACAtt.TextString = NCAtt.TextString
+                                        If ACAtt.Tag = RCAtt.Tag Then
+                                            ACAtt.TextString = RCAtt.TextString
                                             If copyAttPos Then
-                                                ACAtt.Position = NCAtt.Position
+                                                ACAtt.Position = RCAtt.Position
                                                 ' Alignment is copied only for non-default
                                                 ' alignment, and any exception is swallowed so that
                                                 ' one attribute cannot stop the swap.
                                                 Try
-                                                    If NCAtt.IsDefaultAlignment = False Then
-                                                        ACAtt.AlignmentPoint = NCAtt.AlignmentPoint
+                                                    If RCAtt.IsDefaultAlignment = False Then
+                                                        ACAtt.AlignmentPoint = RCAtt.AlignmentPoint
                                                     End If
                                                 Catch ex As Exception
 
                                                 End Try
-                                                ACAtt.Visible = NCAtt.Visible
-                                                ACAtt.LayerId = NCAtt.LayerId
+                                                ACAtt.Visible = RCAtt.Visible
+                                                ACAtt.LayerId = RCAtt.LayerId
                                             End If
                                         End If
                                     Next
@@ -131,7 +129,7 @@ Public Class cMain
 
                                 ' The replaced block is erased only after all its attribute values
                                 ' have been read.
-                                NwBlkRef.Erase()
+                                ReplacedBlkRef.Erase()
                             Else
                                 doc.Editor.WriteMessage("Kein Block gewählt")
                             End If
@@ -280,11 +278,11 @@ Public Class cMain
                 End If
 
                 Dim VpLayer As String = TORTERIOAcTools.BlockRefGetAttValue(ta, CfgBlkAttrColl, pConfBlkAttrVPortLayName)
-                Dim VPortFliter(2) As TypedValue
-                VPortFliter(0) = New TypedValue(DxfCode.Start, "VIEWPORT")
-                VPortFliter(1) = New TypedValue(DxfCode.LayerName, VpLayer)
-                VPortFliter(2) = New TypedValue(DxfCode.LayoutName, LayOutname)
-                Dim VportSFilter As New SelectionFilter(VPortFliter)
+                Dim VPortFilter(2) As TypedValue
+                VPortFilter(0) = New TypedValue(DxfCode.Start, "VIEWPORT")
+                VPortFilter(1) = New TypedValue(DxfCode.LayerName, VpLayer)
+                VPortFilter(2) = New TypedValue(DxfCode.LayoutName, LayOutname)
+                Dim VportSFilter As New SelectionFilter(VPortFilter)
                 Dim Vportres As PromptSelectionResult = ed.SelectAll(VportSFilter)
                 Dim VP As Viewport = Nothing
                 If Vportres.Status = PromptStatus.OK Then
@@ -315,7 +313,7 @@ Public Class cMain
                             ' the point is inside.
                             If mMath.PointInArea(blk2n.Point3D, corners2D) > 0 Then ' punkt in der Fläche drin
                                 'dann blk2n.block den attributwert schreiben, der im 
-                                Dim BlknamOut As String = TORTERIOAcTools.BlockRefGetAttValue(ta, CfgBlkAttrColl, pConfBlkAttrTargetBlkWriteAttr)
+                                Dim TargetWriteAtt As String = TORTERIOAcTools.BlockRefGetAttValue(ta, CfgBlkAttrColl, pConfBlkAttrTargetBlkWriteAttr)
 
                                 Try
                                     If blk2n.BlockRef.IsWriteEnabled = False Then
@@ -325,7 +323,7 @@ Public Class cMain
                                     blk2n.BlockRef = ta.GetObject(blk2n.BlockRef.ObjectId, OpenMode.ForWrite, False, True)
                                 End Try
 
-                                Dim AttrVal As String = TORTERIOAcTools.BlockRefGetAttValue(ta, blk2n.AttrColl, BlknamOut)
+                                Dim AttrVal As String = TORTERIOAcTools.BlockRefGetAttValue(ta, blk2n.AttrColl, TargetWriteAtt)
 
                                 Dim newtext As String = ""
 
@@ -338,7 +336,7 @@ Public Class cMain
                                 Else
                                     newtext = AttrVal & " ; " & NumTxt
                                 End If
-                                TORTERIOAcTools.BlockRefSetAttValue(ta, blk2n.AttrColl, BlknamOut, newtext, False, False)
+                                TORTERIOAcTools.BlockRefSetAttValue(ta, blk2n.AttrColl, TargetWriteAtt, newtext, False, False)
                             End If
                         End If
                     Next
