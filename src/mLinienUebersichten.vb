@@ -52,7 +52,7 @@ Module mLinienUebersichten
                 End If
             Next
 
-            Dim doc2 As Autodesk.AutoCAD.Interop.AcadDocument = TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc, False)
+            Dim acDoc As Autodesk.AutoCAD.Interop.AcadDocument = TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc, False)
 
             '02 Read Reference to MLD
             Dim mldBlks As List(Of MldBlock) = GetMLDBlks(doc, ta)
@@ -87,7 +87,7 @@ Module mLinienUebersichten
 
                             ' The COM calls below act on the active layout, so this layout is made
                             ' active before its viewports are measured.
-                            doc2.ActiveLayout = lay.AcadObject
+                            acDoc.ActiveLayout = lay.AcadObject
                             For ic = 0 To ss.Count - 1
 
                                 Dim VPId As ObjectId = ss(ic).ObjectId
@@ -99,17 +99,17 @@ Module mLinienUebersichten
                                     ' The zoom in paper space, the switch into model space, making
                                     ' this viewport the active one and the regen come before VIEWCTR
                                     ' is read, so it is taken from this viewport.
-                                    doc2.MSpace = False
-                                    doc2.Application.ZoomExtents()
+                                    acDoc.MSpace = False
+                                    acDoc.Application.ZoomExtents()
                                     doc.Editor.SwitchToModelSpace()
 
-                                    doc2.MSpace = True
-                                    doc2.ActivePViewport = pVP
-                                    doc2.Regen(Autodesk.AutoCAD.Interop.Common.AcRegenType.acAllViewports)
+                                    acDoc.MSpace = True
+                                    acDoc.ActivePViewport = pVP
+                                    acDoc.Regen(Autodesk.AutoCAD.Interop.Common.AcRegenType.acAllViewports)
                                     ' VIEWCTR is in UCS coordinates. The transform brings the
                                     ' centre into world coordinates, where the block positions are
                                     ' compared.
-                                    Dim vctr As Object = doc2.GetVariable("VIEWCTR")
+                                    Dim vctr As Object = acDoc.GetVariable("VIEWCTR")
                                     Dim icent As New Point3d(vctr(0), vctr(1), vctr(2))
                                     icent = icent.TransformBy(doc.Editor.CurrentUserCoordinateSystem)
 
@@ -118,26 +118,26 @@ Module mLinienUebersichten
                                     ' 200 high showing a view 1000 high spans 2000 in model space.
                                     Dim tBreite As Double = Vp.Width * (Vp.ViewHeight / Vp.Height)
 
-                                    Dim tl As New Point3d(icent.X - tBreite / 2, icent.Y - Vp.ViewHeight / 2, 0)
-                                    Dim br As New Point3d(icent.X + tBreite / 2, icent.Y + Vp.ViewHeight / 2, 0)
-                                    Dim bl As New Point3d(icent.X - tBreite / 2, icent.Y + Vp.ViewHeight / 2, 0)
-                                    Dim tr As New Point3d(icent.X + tBreite / 2, icent.Y - Vp.ViewHeight / 2, 0)
+                                    Dim bl As New Point3d(icent.X - tBreite / 2, icent.Y - Vp.ViewHeight / 2, 0)
+                                    Dim tr As New Point3d(icent.X + tBreite / 2, icent.Y + Vp.ViewHeight / 2, 0)
+                                    Dim tl As New Point3d(icent.X - tBreite / 2, icent.Y + Vp.ViewHeight / 2, 0)
+                                    Dim br As New Point3d(icent.X + tBreite / 2, icent.Y - Vp.ViewHeight / 2, 0)
 
                                     ' Rotating by the negative twist makes the rectangle match the
                                     ' twisted view in world coordinates.
-                                    tl = RotateVector(icent, tl, -Vp.TwistAngle)
                                     bl = RotateVector(icent, bl, -Vp.TwistAngle)
-                                    br = RotateVector(icent, br, -Vp.TwistAngle)
+                                    tl = RotateVector(icent, tl, -Vp.TwistAngle)
                                     tr = RotateVector(icent, tr, -Vp.TwistAngle)
+                                    br = RotateVector(icent, br, -Vp.TwistAngle)
 
                                     ' The corners in this order trace the rectangle's outline, and
                                     ' the first point repeats to close it for PointInArea.
                                     Dim tVecs As New List(Of Autodesk.AutoCAD.Geometry.Point3d)
-                                    tVecs.Add(tl)
                                     tVecs.Add(bl)
-                                    tVecs.Add(br)
-                                    tVecs.Add(tr)
                                     tVecs.Add(tl)
+                                    tVecs.Add(tr)
+                                    tVecs.Add(br)
+                                    tVecs.Add(bl)
 
                                     If mldBlks IsNot Nothing AndAlso mldBlks.Count > 0 Then
                                         For Each tmldBlk As MldBlock In mldBlks
